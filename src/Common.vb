@@ -14,14 +14,14 @@ Module Common
     Sub StartExplorer()
         ' Shell waits for RunAs to finish here, and any nonzero result is treated as a failed
         ' start.
-        If Shell("RunAs /TrustLevel:0x10000 explorer.exe", AppWinStyle.Hide, True) <> 0 Then Throw New Exception("Unable to start Explorer!")
+        If Interaction.Shell("RunAs /TrustLevel:0x10000 explorer.exe", AppWinStyle.Hide, True) <> 0 Then Throw New Exception("Unable to start Explorer!")
     End Sub
 
     Sub CloseExplorer()
         Dim TrayWindow As IntPtr = NativeMethods.FindWindow("Shell_TrayWnd", "")
         ' If the message cannot be posted to the tray window, explorer is force-killed instead,
         ' without waiting.
-        If NativeMethods.PostMessage(TrayWindow, 1460, IntPtr.Zero, IntPtr.Zero) = False Then Shell("TaskKill /F /IM explorer.exe", AppWinStyle.Hide, False)
+        If NativeMethods.PostMessage(TrayWindow, 1460, IntPtr.Zero, IntPtr.Zero) = False Then Interaction.Shell("TaskKill /F /IM explorer.exe", AppWinStyle.Hide, False)
     End Sub
 
     Sub KillExplorer()
@@ -35,8 +35,8 @@ Module Common
 #Region "File Operations"
     Sub TakeOwnership(FilePath As String)
         ' Neither command is waited on.
-        Shell("CMD /C TakeOwn /F """ & FilePath & """", AppWinStyle.Hide, False)
-        Shell("CMD /C ICACLS ""%WinDir%\system32\" & FilePath & """ /Grant Everyone:F /Grant Administrators:F /Grant %UserName%:F", AppWinStyle.Hide, False)
+        Interaction.Shell("CMD /C TakeOwn /F """ & FilePath & """", AppWinStyle.Hide, False)
+        Interaction.Shell("CMD /C ICACLS ""%WinDir%\system32\" & FilePath & """ /Grant Everyone:F /Grant Administrators:F /Grant %UserName%:F", AppWinStyle.Hide, False)
     End Sub
 
     ''' <summary>
@@ -128,7 +128,7 @@ Module Common
             g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
             g.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
 
-            Using atts As New Imaging.ImageAttributes()
+            Using atts As New Drawing.Imaging.ImageAttributes()
                 ' Flipped tiling keeps bicubic sampling from blending in transparent pixels at the
                 ' edges.
                 atts.SetWrapMode(Drawing2D.WrapMode.TileFlipXY)

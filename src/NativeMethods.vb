@@ -37,4 +37,12 @@ Module NativeMethods
 	Declare Auto Function GetImmersiveColorTypeFromName Lib "uxtheme.dll" Alias "#96" (pName As IntPtr) As UInteger
 	Declare Auto Function GetImmersiveUserColorSetPreference Lib "uxtheme.dll" Alias "#98" (bForceCheckRegistry As Boolean, bSkipCheckOnFail As Boolean) As Integer
 
+	Delegate Function EnumResNameProc(hModule As IntPtr, lpType As IntPtr, lpName As IntPtr, lParam As IntPtr) As Boolean
+	Delegate Function EnumResLangProc(hModule As IntPtr, lpType As IntPtr, lpName As IntPtr, wLanguage As UShort, lParam As IntPtr) As Boolean
+	Declare Auto Function EnumResourceNames Lib "kernel32.dll" (hModule As IntPtr, lpType As String, lpEnumFunc As EnumResNameProc, lParam As IntPtr) As Boolean
+	Declare Auto Function EnumResourceLanguages Lib "kernel32.dll" (hModule As IntPtr, lpType As String, lpName As Integer, lpEnumFunc As EnumResLangProc, lParam As IntPtr) As Boolean
+	Declare Auto Function BeginUpdateResource Lib "kernel32.dll" (FileName As String, DeleteExistingResources As Boolean) As IntPtr
+	Declare Auto Function UpdateResource Lib "kernel32.dll" (hUpdate As IntPtr, lpType As String, lpName As Integer, wLanguage As UShort, lpData As Byte(), cb As UInteger) As Boolean
+	Declare Auto Function EndUpdateResource Lib "kernel32.dll" (hUpdate As IntPtr, Discard As Boolean) As Boolean
+
 End Module

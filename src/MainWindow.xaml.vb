@@ -25,9 +25,10 @@ Partial Public Class MainWindow
         Dim ModuleInstance As IntPtr = NativeMethods.LoadLibraryEx(Sys32Dir & EditFile, IntPtr.Zero, 2)
         NativeMethods.EnumResourceNames(ModuleInstance, "IMAGE",
             Function(hModule As IntPtr, lpType As IntPtr, lpName As IntPtr, lParam As IntPtr)
-                Dim Original As Windows.Media.Imaging.BitmapImage = GetImage(hModule, lpName.ToInt32)
-                OriginalWidths(lpName.ToInt32) = Original.PixelWidth
-                ImageList.Items.Add(New Image With {.Source = Original, .Tag = lpName.ToInt32, .Width = 64, .Height = 64})
+                Dim ID As Integer = lpName.ToInt32
+                Dim Original As Windows.Media.Imaging.BitmapImage = GetImage(hModule, ID)
+                OriginalWidths(ID) = Original.PixelWidth
+                ImageList.Items.Add(New Image With {.Source = Original, .Tag = ID, .Width = 64, .Height = 64})
                 Return True
             End Function, IntPtr.Zero)
         NativeMethods.FreeLibrary(ModuleInstance)

@@ -15,7 +15,7 @@ Partial Public Class Application
             Mutex.ReleaseMutex()
             ' Failing the version check throws, which reaches the dispatcher handler and is shown
             ' as an error.
-            If File.Exists(Sys32Dir & EditFile) AndAlso FileVersionInfo.GetVersionInfo(Sys32Dir & EditFile).FileBuildPart >= 9200 Then
+            If File.Exists(Sys32Dir & EditFile) AndAlso FileVersionInfo.GetVersionInfo(Sys32Dir & EditFile).FileBuildPart >= 9600 Then
                 Dim WC As New MainWindow
                 WC.Show()
             Else

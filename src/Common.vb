@@ -91,8 +91,9 @@ Module Common
             enc.Save(outStream)
             ' GDI+ needs the source stream for the bitmap's whole lifetime, so a copy is made
             ' before the Using block disposes it.
-            Dim bit As Bitmap = New Bitmap(outStream)
-            bmp = New Bitmap(bit)
+            Using bit As Bitmap = New Bitmap(outStream)
+                bmp = New Bitmap(bit)
+            End Using
         End Using
         Return bmp
     End Function

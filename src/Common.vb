@@ -164,7 +164,7 @@ Module Common
     End Sub
 
     Sub OnError(e As Exception)
-        Dim ErrStr As String = e.Message.ToString & " [" & e.TargetSite.Name & "]"
+        Dim ErrStr As String = e.Message & " [" & e.TargetSite.Name & "]"
         Dim currentWindow As Window
         Try
             currentWindow = Application.Current.MainWindow
